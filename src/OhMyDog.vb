@@ -11,7 +11,7 @@ Partial Module OhMyDog
                     ByVal dwStyle As Integer, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, _
                     ByVal nHeight As Short, ByVal hWndParent As Integer, ByVal nID As Integer) As Integer
     Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hwnd As Integer, _
-                    ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Object) As Integer
+                    ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
     Declare Function SetWindowPos Lib "user32" Alias "SetWindowPos" (ByVal hwnd As Integer, _
                     ByVal hWndInsertAfter As Integer, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, _
                     ByVal cy As Integer, ByVal wFlags As Integer) As Integer
