@@ -116,8 +116,7 @@ Public Class frmOhMyDog
     ' Mails a snapshot to MailAddr; a failure shows in the status line.
     Private Function SendPicture(ByVal mailSubject As String, ByVal mailBody As String, ByVal name As String) As Boolean
         Try
-            Using msg As New MailMessage(MailAddr, MailAddr, mailSubject, mailBody)
-                Dim picture As New Attachment(Snapshot(name), "image/jpeg")
+            Using msg As New MailMessage(MailAddr, MailAddr, mailSubject, mailBody), picture As New Attachment(Snapshot(name), "image/jpeg")
                 picture.Name = name
                 msg.Attachments.Add(picture)
                 Dim client As New SmtpClient(SMTP, 25)
