@@ -139,7 +139,8 @@ Public Class frmOhMyDog
                 For n As Integer = 1 To pop.GetMailCount()
                     Dim request As New Mail(pop.GetMail(n))
                     Dim text As MailBody = request.Body
-                    If text.Multiparts().Length > 0 Then text = text.Multiparts()(0).Body
+                    Dim parts() As MailMultipart = text.Multiparts()
+                    If parts.Length > 0 Then text = parts(0).Body
                     If request.Header("From").Contains(ReceiveAddr) AndAlso request.Header("Subject").Contains(ReceiveSubject) _
                        AndAlso text.Text.Contains(ReceiveContents) AndAlso SendPicture(Subject, Body, JpgName) Then
                         pop.DeleteMail(n)
