@@ -173,11 +173,10 @@ Partial Module OhMyDog
             ' Parses with the current culture, matching the "G" format used when the value is
             ' written.
             LastDateTime = Date.Parse(s3)
-            ' A stored time earlier than now is replaced by now and written back, so LastDateTime
-            ' is never earlier than this check.
+            ' A stored time earlier than now stays in LastDateTime, and this run's time is written
+            ' back for the next run.
             If LastDateTime < Now Then
-                LastDateTime = Now
-                s3 = LastDateTime.ToString("G")
+                s3 = Now.ToString("G")
                 s2 = "Software\OhMyDog"
                 s1 = "LastDateTime"
                 OK = RegAccess.SetReg(s2, s1, s3)
@@ -219,7 +218,9 @@ Partial Module OhMyDog
 
         s2 = "Software\OhMyDog"
         s1 = "PWD"
-        OK = RegAccess.SetReg(s2, s1, PWD)
+        ' The password is kept encrypted for the current user; RegCheck decrypts it.
+        OK = RegAccess.SetReg(s2, s1, Convert.ToBase64String(Security.Cryptography.ProtectedData.Protect( _
+            Text.Encoding.UTF8.GetBytes(PWD), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser)))
 
         s2 = "Software\OhMyDog"
         s1 = "ReceiveSubject"

@@ -13,6 +13,13 @@ Partial Module OhMyDog
         POP3 = RegAccess.GetReg(s2, "POP3")
         Acct = RegAccess.GetReg(s2, "Acct")
         PWD = RegAccess.GetReg(s2, "PWD")
+        ' DataSave keeps the password encrypted; one saved before that, or none, reads as it stands.
+        Try
+            PWD = Text.Encoding.UTF8.GetString(Security.Cryptography.ProtectedData.Unprotect( _
+                Convert.FromBase64String(PWD), Nothing, Security.Cryptography.DataProtectionScope.CurrentUser))
+        Catch ex As FormatException
+        Catch ex As Security.Cryptography.CryptographicException
+        End Try
         ReceiveSubject = RegAccess.GetReg(s2, "ReceiveSubject")
         ReceiveContents = RegAccess.GetReg(s2, "ReceiveContents")
         ReceiveAddr = RegAccess.GetReg(s2, "ReceiveAddr")

@@ -97,10 +97,8 @@ Public Class Tests
         client.Close()
     End Sub
 
-    <Fact>
-    Public Sub MainLoadsTheSettingsAndSavesThemOnClose()
-        RegAccess.SetReg(Key, "SMTP", "mail.test")
-        RegAccess.DeleteReg(Key, "Acct")
+    ' Starts main on an STA thread and closes its window.
+    Private Shared Sub RunMain()
         Dim main As New Thread(AddressOf OhMyDog.OhMyDog.main)
         main.SetApartmentState(ApartmentState.STA)
         main.Start()
@@ -110,12 +108,27 @@ Public Class Tests
         Dim form As Form = Application.OpenForms(0)
         form.Invoke(New Action(AddressOf form.Close))
         main.Join()
+    End Sub
+
+    <Fact>
+    Public Sub MainLoadsTheSettingsAndSavesThemOnClose()
+        Dim yesterday As String = Now.AddDays(-1).ToString("G")
+        RegAccess.SetReg(Key, "SMTP", "mail.test")
+        RegAccess.SetReg(Key, "PWD", "bone")
+        RegAccess.SetReg(Key, "LastDateTime", yesterday)
+        RegAccess.DeleteReg(Key, "Acct")
+        RunMain()
 
         Assert.True(Directory.Exists(MyPath & "\OhMyDogWork"))
         Assert.Equal("Yes", RegAccess.GetReg(Key, "InitialDone"))
-        Assert.NotEqual("", RegAccess.GetReg(Key, "LastDateTime"))
+        Assert.Equal(yesterday, LastDateTime.ToString("G"))
+        Assert.NotEqual(yesterday, RegAccess.GetReg(Key, "LastDateTime"))
         Assert.Equal("mail.test", RegAccess.GetReg(Key, "SMTP"))
         Assert.Equal("", Registry.CurrentUser.OpenSubKey(Key).GetValue("Acct"))
+        Assert.NotEqual("bone", RegAccess.GetReg(Key, "PWD"))
+        PWD = ""
+        RunMain()
+        Assert.Equal("bone", PWD)
     End Sub
 
     <Fact>
