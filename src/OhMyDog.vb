@@ -6,7 +6,7 @@ Partial Module OhMyDog
     ' WinAPIデクレア
     Declare Function WinHelpByStr Lib "user32" Alias "WinHelpA" (ByVal hwnd As Integer, ByVal lpHelpFile As String, ByVal wCommand As Integer, _
                                                             ByVal dwData As String) As Integer
-    Declare Sub Sleep1 Lib "kernel32" Alias "Sleep" (ByVal dwMilliseconds As Integer)
+    Declare Sub Sleep Lib "kernel32" Alias "Sleep" (ByVal dwMilliseconds As Integer)
     Declare Function capCreateCaptureWindowA Lib "avicap32.dll" (ByVal lpszWindowName As String, _
                     ByVal dwStyle As Integer, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, _
                     ByVal nHeight As Short, ByVal hWndParent As Integer, ByVal nID As Integer) As Integer
@@ -115,14 +115,14 @@ Partial Module OhMyDog
         'スプラッシュスクリーンの表示
         My.Forms.frmSplash.Show()
         ' No message loop runs yet, so Refresh forces the splash to paint before the blocking
-        ' Sleep1 call.
+        ' Sleep call.
         My.Forms.frmSplash.Refresh()
 
         Dim mainForm As New frmOhMyDog
 
         ' Blocks this thread for 700 ms to keep the splash on screen, so startup takes at least
         ' this long.
-        Sleep1(700)
+        Sleep(700)
 
         'スプラッシュスクリーンを閉じる
         My.Forms.frmSplash.Close()
