@@ -15,7 +15,7 @@ Partial Module OhMyDog
     Declare Function SetWindowPos Lib "user32" Alias "SetWindowPos" (ByVal hwnd As Integer, _
                     ByVal hWndInsertAfter As Integer, ByVal x As Integer, ByVal y As Integer, ByVal cx As Integer, _
                     ByVal cy As Integer, ByVal wFlags As Integer) As Integer
-    Declare Function DestroyWindow Lib "user32" (ByVal hndw As Integer) As Boolean
+    Declare Function DestroyWindow Lib "user32" (ByVal hwnd As Integer) As Boolean
 
     Declare Function capGetDriverDescriptionA Lib "avicap32.dll" _
                     (ByVal wDriver As Short, ByVal lpszName As String, _
